@@ -223,7 +223,7 @@ Public Class FileContextMenuExt
 
         ' If the flags include CMF_DEFAULTONLY then we shouldn't do anything.
         If (WinConstants.CMF_DEFAULTONLY And uFlags) <> 0 Then
-            Return WinError.MAKE_HRESULT(WinError.SEVERITY_SUCCESS, 0, _
+            Return WinError.MAKE_HRESULT(WinError.SEVERITY_SUCCESS, WinError.FACILITY_NULL, _
                     WinError.NOERROR)
         End If
 
