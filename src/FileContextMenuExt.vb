@@ -260,9 +260,6 @@ Public Class FileContextMenuExt
         strExtract = GetMsg("6550") 'Extract
 
 
-        Dim miMenuAttributes As MIIM = MIIM.MIIM_STATE Or MIIM.MIIM_ID Or _
-                            MIIM.MIIM_TYPE
-
         'assign main menu item Id
         Dim IDMenuIDBase As UInt32 = idCmdFirst
 
@@ -754,7 +751,7 @@ Public Class FileContextMenuExt
     Friend Function GetArchiveDestFilePathFull(strExt As String) As String
         Try
 
-            Dim strDestPath, strSrcFilePath, strSrcFileName, strSrcParentPath As String
+            Dim strDestPath, strSrcFilePath, strSrcParentPath As String
             Dim strSrcFilePathArr() As String
             Dim strSrcFileNameNoExt, strDrive As String
             Dim strSrcFilePathArrNoDrive() As String
@@ -805,15 +802,13 @@ Public Class FileContextMenuExt
         Catch ex As Exception
             ' On any error the menu text falls back to the Extract label with an empty file name.
             Return String.Empty
-        Finally
-
         End Try
     End Function
 
     Friend Function GetUniqueFullPathFromFullFilePath(strFullFilePath As String) As String
         Try
             Dim intSeqNo As Integer = 1
-            Dim strFileNameNoExt, CurrentPath, strNewPath, strExt As String
+            Dim strFileNameNoExt, CurrentPath, strExt As String
 
             strFileNameNoExt = Path.GetFileNameWithoutExtension(strFullFilePath)
 
